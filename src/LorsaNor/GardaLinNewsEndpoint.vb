@@ -526,6 +526,7 @@ Public Class GardaLinNewsEndpoint
             'Get response
             http_response = CType(http.GetResponse(), HttpWebResponse)
         Catch ex As Exception
+            http_response = TryCast(TryCast(ex, WebException)?.Response, HttpWebResponse)
             If http_response IsNot Nothing Then
                 _LastError = CType(http_response.StatusCode, String) & " " & http_response.StatusDescription
             End If
