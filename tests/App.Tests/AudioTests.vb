@@ -1,11 +1,11 @@
 <Collection("Servers")>
 Public Class AudioTests
-    Private ReadOnly _Servers As Servers
-    Private ReadOnly _Messages As New List(Of String)
+    Inherits ServersTest
+
     Private ReadOnly _Wav As String
 
     Public Sub New(ByVal servers As Servers)
-        _Servers = servers
+        MyBase.New(servers)
         ' Not in the temporary folder, where the endpoint writes the encoded file under the same name.
         _Wav = Path.Combine(servers.Root, "story-" & Guid.NewGuid.ToString("N") & ".wav")
         ' One second of a stereo tone at 44.1 kHz.
@@ -18,21 +18,20 @@ Public Class AudioTests
         End Using
     End Sub
 
-    Private Function SendWithAudio(ByVal story As Integer, ByVal format As PSqAUDIOFILE2Lib.FormatTypeConstants, ByVal bitrate As Integer) As String
-        _Servers.Execute("INSERT INTO Stories VALUES (" & story & ", 'Short', 'A title', 'An abstract', 'A body', '2026-12-15')")
+    Private Function SendWithAudio(ByVal format As PSqAUDIOFILE2Lib.FormatTypeConstants, ByVal bitrate As Integer) As String
         Dim endpoint As GardaLinNewsEndpoint = _Servers.NewEndpoint(_Messages)
         endpoint.AudioFormat = format
         endpoint.AudioBitRate = bitrate
-        Assert.Equal(GardaLinNewsEndpoint.StatusCode.Ok, endpoint.ReadNewsStory(story))
+        Assert.Equal(GardaLinNewsEndpoint.StatusCode.Ok, endpoint.ReadNewsStory(1001))
         Assert.True(endpoint.AddAudio(_Wav))
         Assert.Equal(GardaLinNewsEndpoint.StatusCode.Ok, endpoint.Send())
         Assert.Equal("Story published OK.", _Messages.Last)
-        Return Path.Combine(_Servers.FtpFolder, "audio", story & "-1" & If(format = PSqAUDIOFILE2Lib.FormatTypeConstants.MP3, ".mp3", ".wav"))
+        Return Path.Combine(_Servers.FtpFolder, "audio", "1001-1" & If(format = PSqAUDIOFILE2Lib.FormatTypeConstants.MP3, ".mp3", ".wav"))
     End Function
 
     <Fact>
     Public Sub Send_encodes_the_audio_to_a_tagged_mp3_at_the_set_bitrate()
-        Using mp3 As TagLib.File = TagLib.File.Create(SendWithAudio(5001, PSqAUDIOFILE2Lib.FormatTypeConstants.MP3, 128))
+        Using mp3 As TagLib.File = TagLib.File.Create(SendWithAudio(PSqAUDIOFILE2Lib.FormatTypeConstants.MP3, 128))
             Assert.Equal(128, mp3.Properties.AudioBitrate)
             Assert.Equal(44100, mp3.Properties.AudioSampleRate)
             Assert.InRange(mp3.Properties.Duration.TotalSeconds, 0.95, 1.2)
@@ -45,7 +44,7 @@ Public Class AudioTests
 
     <Fact>
     Public Sub Send_encodes_the_audio_to_a_wav_of_the_same_length()
-        Using original As New NAudio.Wave.WaveFileReader(_Wav), sent As New NAudio.Wave.WaveFileReader(SendWithAudio(5002, PSqAUDIOFILE2Lib.FormatTypeConstants.WAV, 16))
+        Using original As New NAudio.Wave.WaveFileReader(_Wav), sent As New NAudio.Wave.WaveFileReader(SendWithAudio(PSqAUDIOFILE2Lib.FormatTypeConstants.WAV, 16))
             Assert.Equal(original.SampleCount, sent.SampleCount)
             Assert.Equal(original.WaveFormat, sent.WaveFormat)
         End Using

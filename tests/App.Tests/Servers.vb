@@ -117,3 +117,15 @@ End Class
 Public Class ServersCollection
     Implements ICollectionFixture(Of Servers)
 End Class
+
+''' <summary>
+''' Base of the tests that share the servers; _Messages collects what the endpoint reports.
+''' </summary>
+Public MustInherit Class ServersTest
+    Protected ReadOnly _Servers As Servers
+    Protected ReadOnly _Messages As New List(Of String)
+
+    Protected Sub New(ByVal servers As Servers)
+        _Servers = servers
+    End Sub
+End Class

@@ -1,10 +1,9 @@
 <Collection("Servers")>
 Public Class StoryTests
-    Private ReadOnly _Servers As Servers
-    Private ReadOnly _Messages As New List(Of String)
+    Inherits ServersTest
 
     Public Sub New(ByVal servers As Servers)
-        _Servers = servers
+        MyBase.New(servers)
     End Sub
 
     <Fact>
