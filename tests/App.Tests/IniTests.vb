@@ -1,4 +1,6 @@
 Public Class IniTests
+    Implements IDisposable
+
     Private ReadOnly _File As String = Path.Combine(Path.GetTempPath(), "initest-" & Guid.NewGuid.ToString("N") & ".ini")
 
     Private Function IniWith(ByVal text As String) As INIFile
@@ -38,5 +40,9 @@ Public Class IniTests
         Assert.True(ini.ReadBoolean("Flags", "Debug", False))
         Assert.Equal(7, ini.ReadInteger("Flags", "Missing", 7))
         Assert.Equal("[Audio]" & vbCrLf & "Format=MP3" & vbCrLf & "Bitrate=128" & vbCrLf & "[Flags]" & vbCrLf & "Debug=-1" & vbCrLf, File.ReadAllText(_File))
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        File.Delete(_File)
     End Sub
 End Class
