@@ -15,6 +15,8 @@ sql_port=${NEWS_SQL_PORT:-11433}
 ini="$profile_dir/News/CMSPublish.ini"
 setting() { sed -n "s/^[[:space:]]*$1[[:space:]]*=[[:space:]]*//Ip" "$ini" | tr -d '\r' | head -n 1; }
 port_of() { setting "$1" | sed -E 's#^[a-z]+://[^:/]+:([0-9]+).*#\1#'; }
+web_port=$(port_of WebURL)
+ftp_port=$(port_of FTPImageURL)
 
 profile=Sample
 for arg in "$@"; do
@@ -38,11 +40,11 @@ pids=()
 trap 'kill "${pids[@]}" 2>/dev/null || true' EXIT
 wait_port() { for _ in $(seq 100); do (echo > "/dev/tcp/127.0.0.1/$1") 2>/dev/null && return; sleep 0.2; done; echo "port $1 did not open" >&2; exit 1; }
 
-dotnet "$here/NewsServer/bin/Debug/net10.0/NewsServer.dll" "$data" "$sql_port" "$(port_of WebURL)" "$(setting HTTPPassword)" > "$data/logs/NewsServer.log" 2>&1 &
+dotnet "$here/NewsServer/bin/Debug/net10.0/NewsServer.dll" "$data" "$sql_port" "$web_port" "$(setting HTTPPassword)" > "$data/logs/NewsServer.log" 2>&1 &
 pids+=($!)
-/usr/bin/python3 -m pyftpdlib -i 127.0.0.1 -p "$(port_of FTPImageURL)" -w -d "$data/ftp" -u "$(setting FTPUsername)" -P "$(setting FTPPassword)" > "$data/logs/ftp.log" 2>&1 &
+/usr/bin/python3 -m pyftpdlib -i 127.0.0.1 -p "$ftp_port" -w -d "$data/ftp" -u "$(setting FTPUsername)" -P "$(setting FTPPassword)" > "$data/logs/ftp.log" 2>&1 &
 pids+=($!)
-wait_port "$sql_port"; wait_port "$(port_of WebURL)"; wait_port "$(port_of FTPImageURL)"
+wait_port "$sql_port"; wait_port "$web_port"; wait_port "$ftp_port"
 
 if [ -z "${DISPLAY:-}" ]; then
   Xvfb :97 -screen 0 1024x768x24 >/dev/null 2>&1 &

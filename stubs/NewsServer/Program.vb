@@ -249,15 +249,16 @@ Module Program
             End Using
         Catch ex As SqliteException
             result = New MemoryStream
-            Dim [error] As New BinaryWriter(New MemoryStream, Encoding.Unicode)
-            [error].Write(50000)
-            [error].Write(New Byte() {1, 16})
-            [error].Write(CUShort(ex.Message.Length))
-            [error].Write(Encoding.Unicode.GetBytes(ex.Message))
-            WriteBVarChar([error].BaseStream, "NewsServer")
-            WriteBVarChar([error].BaseStream, "")
-            [error].Write(1)
-            WriteToken(result, &HAA, CType([error].BaseStream, MemoryStream))
+            Dim [error] As New MemoryStream
+            Dim writer As New BinaryWriter([error], Encoding.Unicode)
+            writer.Write(50000)
+            writer.Write(New Byte() {1, 16})
+            writer.Write(CUShort(ex.Message.Length))
+            writer.Write(Encoding.Unicode.GetBytes(ex.Message))
+            WriteBVarChar([error], "NewsServer")
+            WriteBVarChar([error], "")
+            writer.Write(1)
+            WriteToken(result, &HAA, [error])
             Dim finish As Byte() = Done(2, 0, 0)
             result.Write(finish, 0, finish.Length)
         End Try

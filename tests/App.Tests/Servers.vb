@@ -30,9 +30,9 @@ Public Class Servers
         Start("/usr/bin/python3", String.Format("-m pyftpdlib -i 127.0.0.1 -p {0} -w -d ""{1}"" -u {2} -P {3}", FtpPort, FtpFolder, FtpUser, FtpPassword), FtpPort)
     End Sub
 
-    Public ReadOnly Property ConnectionString() As String
+    Private ReadOnly Property SqlServer() As String
         Get
-            Return "Provider=SQLOLEDB;Data Source=127.0.0.1," & SqlPort & ";User ID=news;Password=news;DataTypeCompatibility=80"
+            Return "Data Source=127.0.0.1," & SqlPort & ";User ID=news;Password=news"
         End Get
     End Property
 
@@ -42,7 +42,7 @@ Public Class Servers
     ''' </summary>
     Public Function NewEndpoint(ByVal messages As List(Of String)) As GardaLinNewsEndpoint
         Dim endpoint As New GardaLinNewsEndpoint With {
-            .ConnectionString = ConnectionString, .Database = "News", .DataLocation = NewsFolder & "\", .CategoryID = 2,
+            .ConnectionString = "Provider=SQLOLEDB;" & SqlServer & ";DataTypeCompatibility=80", .Database = "News", .DataLocation = NewsFolder & "\", .CategoryID = 2,
             .TitleField = "Title", .AbstractField = "Abstract", .BodyField = "Body",
             .FtpImageUrl = "ftp://127.0.0.1:" & FtpPort & "/images/", .FtpAudioUrl = "ftp://127.0.0.1:" & FtpPort & "/audio/",
             .HttpUrl = "http://127.0.0.1:" & HttpPort & "/publish",
@@ -57,7 +57,7 @@ Public Class Servers
     ''' Runs statements on the stand-in's News database (made from the schema on first use).
     ''' </summary>
     Public Sub Execute(ByVal sql As String)
-        Using connection As New System.Data.SqlClient.SqlConnection("Initial Catalog=News;Data Source=127.0.0.1," & SqlPort & ";User ID=news;Password=news")
+        Using connection As New System.Data.SqlClient.SqlConnection("Initial Catalog=News;" & SqlServer)
             connection.Open()
             Using command As New System.Data.SqlClient.SqlCommand(sql, connection)
                 command.ExecuteNonQuery()
