@@ -144,7 +144,12 @@ Public Class ___PSDebug
             Case DebugIndent.Outdent
                 ' Outdent takes effect before writing, so an Exit line lines up with its Enter
                 ' line. Indent takes effect after writing.
-                If Interlocked.Read(mIndentLevel) > 0 Then Interlocked.Decrement(mIndentLevel)
+                ' The level is lowered only from the value just read, so two threads leaving at
+                ' level 1 cannot take it below 0.
+                Dim level As Long
+                Do
+                    level = Interlocked.Read(mIndentLevel)
+                Loop While level > 0 AndAlso Interlocked.CompareExchange(mIndentLevel, level - 1, level) <> level
             Case DebugIndent.ResetIndent
                 ' A reset line is itself written at level 0.
                 Interlocked.Exchange(mIndentLevel, 0)

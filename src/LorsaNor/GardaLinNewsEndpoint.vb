@@ -148,8 +148,7 @@ Public Class GardaLinNewsEndpoint
 
         'Connect
         RaiseEvent UIMessage(Me, New MessageEventArgs("Connecting"))
-        ' Errors caught below are reported as messages, and execution then continues after the
-        ' Try.
+        ' Errors caught below are reported as messages, and Send then returns ContentError.
         Try
 
             'Send the story text 
@@ -191,6 +190,7 @@ Public Class GardaLinNewsEndpoint
             RaiseEvent UIMessage(Me, New MessageEventArgs("Error sending content: " & ex.Message))
             RaiseEvent PublishingCompleted(Me, EventArgs.Empty)
             PSDebug.Append("Error sending content: " & ex.Message, DebugMode.Normal, DebugIndent.Outdent)
+            Return StatusCode.ContentError
         End Try
 
         RaiseEvent UIMessage(Me, New MessageEventArgs("Story published OK."))
@@ -289,9 +289,11 @@ Public Class GardaLinNewsEndpoint
                 " ORDER BY [position]"
             reader = cmd.ExecuteReader
             If reader.Read Then
-                ' ImageLocalPath is only overwritten when an attachment row exists. Without a row,
-                ' a path set earlier by AddImage or by a previous story is kept.
+                ' Without an attachment row the story has no image, so a path kept from a previous
+                ' story is cleared.
                 Me._StoryParams.ImageLocalPath = GetAttachmentFullPath(reader("imagefilename") & "", StoryID.ToString)
+            Else
+                Me._StoryParams.ImageLocalPath = ""
             End If
             reader.Close()
 
@@ -437,52 +439,53 @@ Public Class GardaLinNewsEndpoint
 
         PSDebug.Append("Reading file " & LocalFilePath)
 
-        Dim ResponseStream As FileStream = New FileStream(LocalFilePath, FileMode.Open)
-        Dim RequestStream As Stream
+        Using ResponseStream As FileStream = New FileStream(LocalFilePath, FileMode.Open)
+            Dim RequestStream As Stream
 
-        Try
-            RequestStream = tRequest.GetRequestStream
-        Catch ex As Exception
-            RaiseEvent UIMessage(Me, New MessageEventArgs("Error opening FTP output stream : " & ex.Message))
-            _LastError = ex.Message
-            PSDebug.ExitMethod("Error opening FTP output stream : " & ex.Message)
-            Exit Sub
-        End Try
+            Try
+                RequestStream = tRequest.GetRequestStream
+            Catch ex As Exception
+                RaiseEvent UIMessage(Me, New MessageEventArgs("Error opening FTP output stream : " & ex.Message))
+                _LastError = ex.Message
+                PSDebug.ExitMethod("Error opening FTP output stream : " & ex.Message)
+                Exit Sub
+            End Try
 
-        'Loop until file read fully
-        Dim fileBuffer(8192) As Byte
-        Dim count As Int32
-        Dim completed As Long = 0 'Track bytes transferred
-        PSDebug.Append("Writing file")
-        Dim xPercent As Double
+            'Loop until file read fully
+            Dim fileBuffer(8192) As Byte
+            Dim count As Int32
+            Dim completed As Long = 0 'Track bytes transferred
+            PSDebug.Append("Writing file")
+            Dim xPercent As Double
 
-        Do While True
-            count = ResponseStream.Read(fileBuffer, 0, fileBuffer.Length)
-            RequestStream.Write(fileBuffer, 0, count)
-            completed += count
+            Do While True
+                count = ResponseStream.Read(fileBuffer, 0, fileBuffer.Length)
+                RequestStream.Write(fileBuffer, 0, count)
+                completed += count
 
-            ' Progress is bytes sent over file size, e.g. 20000 bytes in 8193-byte reads (the
-            ' buffer declared (8192) holds 8193 bytes) gives 40.965, 81.93, 100, then 100 again on
-            ' the final zero-byte read. The Double is rounded to the Integer that
-            ' ProgressChangedEventArgs takes: 41, 82, 100, 100.
-            xPercent = (completed / nFilesize) * 100
-            If bIsImage = True Then
-                'Assumption is always one file only
-                RaiseEvent ImageUploadProgress(Me, New ProgressChangedEventArgs(xPercent, Nothing))
-            Else
-                RaiseEvent AudioUploadProgress(Me, New ProgressChangedEventArgs(xPercent, Nothing))
-            End If
+                ' Progress is bytes sent over file size, e.g. 20000 bytes in 8193-byte reads (the
+                ' buffer declared (8192) holds 8193 bytes) gives 40.965, 81.93, 100, then 100 again on
+                ' the final zero-byte read. The Double is rounded to the Integer that
+                ' ProgressChangedEventArgs takes: 41, 82, 100, 100.
+                xPercent = (completed / nFilesize) * 100
+                If bIsImage = True Then
+                    'Assumption is always one file only
+                    RaiseEvent ImageUploadProgress(Me, New ProgressChangedEventArgs(xPercent, Nothing))
+                Else
+                    RaiseEvent AudioUploadProgress(Me, New ProgressChangedEventArgs(xPercent, Nothing))
+                End If
 
-            ' The exit test comes after the write and the progress event, so the last pass writes
-            ' zero bytes and raises a second 100% event before leaving.
-            If count = 0 Then Exit Do
-        Loop
+                ' The exit test comes after the write and the progress event, so the last pass writes
+                ' zero bytes and raises a second 100% event before leaving.
+                If count = 0 Then Exit Do
+            Loop
 
-        'Close files
-        ResponseStream.Close()
-        PSDebug.Append("Closing file")
-        RequestStream.Flush()
-        RequestStream.Close()
+            'Close files
+            ResponseStream.Close()
+            PSDebug.Append("Closing file")
+            RequestStream.Flush()
+            RequestStream.Close()
+        End Using
 
         _LastError = ""
 
@@ -521,7 +524,9 @@ Public Class GardaLinNewsEndpoint
         'Send
         Try
             Dim writer As New System.Runtime.Serialization.Json.DataContractJsonSerializer(oParams.GetType)
-            writer.WriteObject(http.GetRequestStream(), oParams)
+            Using RequestStream As Stream = http.GetRequestStream()
+                writer.WriteObject(RequestStream, oParams)
+            End Using
 
             'Get response
             http_response = CType(http.GetResponse(), HttpWebResponse)
@@ -558,6 +563,8 @@ Public Class GardaLinNewsEndpoint
 
         If My.Computer.FileSystem.FileExists(_StoryParams.ImageLocalPath) Then
             _StoryParams.ImageDestinationFilename = GetDestinationFilename(_StoryParams.ImageLocalPath, _StoryParams.ID, 1)
+        Else
+            _StoryParams.ImageDestinationFilename = Nothing
         End If
 
         Return True

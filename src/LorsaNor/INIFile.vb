@@ -82,7 +82,7 @@ Public Class INIFile
 		
 		Dim lngReturn As Integer
 		
-		PSDebug.Append("Start INIFile.WriteString (" & Section & "," & Key & "," & Value & ")", DebugMode.Normal, DebugIndent.Indent)
+		PSDebug.Append("Start INIFile.WriteString (" & Section & "," & Key & "," & Value & ")", DebugMode.Normal, DebugIndent.None)
 		
 		' The API returns nonzero on success and 0 on failure. A key of Nothing removes the whole
 		' section, and a value of Nothing removes the key.
@@ -129,7 +129,7 @@ Public Class INIFile
 		
 		Dim lngReturn As Integer
 		
-		PSDebug.Append("Start INIFile.WriteInteger (" & Section & "," & Key & "," & CStr(Value) & ")", DebugMode.Normal, DebugIndent.Indent)
+		PSDebug.Append("Start INIFile.WriteInteger (" & Section & "," & Key & "," & CStr(Value) & ")", DebugMode.Normal, DebugIndent.None)
 		
 		lngReturn = WritePrivateProfileString(Section, Key, Value.ToString, mstrFilename)
 		
@@ -154,7 +154,7 @@ Public Class INIFile
 		
 		Dim lngReturn As Integer
 		
-		PSDebug.Append("Start INIFile.WriteBoolean (" & Section & "," & Key & "," & CStr(Value) & ")", DebugMode.Normal, DebugIndent.Indent)
+		PSDebug.Append("Start INIFile.WriteBoolean (" & Section & "," & Key & "," & CStr(Value) & ")", DebugMode.Normal, DebugIndent.None)
 		
 		' CInt of a Boolean in VB gives -1 for True and 0 for False, so "-1" or "0" is stored.
 		lngReturn = WritePrivateProfileString(Section, Key, CInt(Value).ToString, mstrFilename)
@@ -169,7 +169,7 @@ Public Class INIFile
 	Public Function ReadBoolean(ByRef Section As String, ByRef Key As String, ByRef [Default] As Boolean) As Boolean
 		'Liefert den gefunden Wert. Dieser kann auch <Default> sein
 		
-		PSDebug.Append("Start INIFile.ReadBoolean (" & Section & "," & Key & "," & CStr([Default]) & ")", DebugMode.Normal, DebugIndent.Indent)
+		PSDebug.Append("Start INIFile.ReadBoolean (" & Section & "," & Key & "," & CStr([Default]) & ")", DebugMode.Normal, DebugIndent.None)
 		
 		' Any nonzero number read becomes True and 0 becomes False. A True default is passed as
 		' -1.

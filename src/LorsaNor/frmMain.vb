@@ -224,11 +224,12 @@ Public Class frmMain
                 ' through Me.Invoke.
                 System.Threading.ThreadPool.QueueUserWorkItem(New Threading.WaitCallback(Sub() .Send()))
 
+            Else
+                _IsBusy = False
             End If
 
         End With
 
-        _IsBusy = False
         ___PSDebug.ExitMethod()
 
     End Sub
@@ -346,6 +347,7 @@ Public Class frmMain
         Me.Invoke(New Windows.Forms.MethodInvoker(Sub()
                                                       cmdSend.Enabled = True
                                                       cmdCancel.Enabled = True
+                                                      _IsBusy = False
                                                   End Sub))
     End Sub
 

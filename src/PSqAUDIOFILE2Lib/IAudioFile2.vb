@@ -271,6 +271,7 @@ End Enum
 ''' </summary>
 <ComImport()> _
 <Guid("10C3B443-BD6E-4340-8C16-8A2CECA5D83A")> _
+<InterfaceType(ComInterfaceType.InterfaceIsIDispatch)> _
 Public Interface IAudioFile2
     ''' <summary>
     ''' Open a file
@@ -327,12 +328,10 @@ Public Interface IAudioFile2
     <DispId(22)> _
     Sub SetFormatPCM(<[In]()> Optional ByVal Frequency As FrequencyConstants = FrequencyConstants.FQ_8_KHZ, <[In]()> Optional ByVal nChannels As ChannelsConstants = ChannelsConstants.MONO, <[In]()> Optional ByVal BitsPerSample As BitsPerSampleConstants = BitsPerSampleConstants.BPS_16_BIT)
     ''' <summary>
-    ''' This interface is ComImport without an InterfaceType attribute, so it is treated as dual.
-    ''' Its members are called through vtable slots in the order they are declared. Reordering,
-    ''' inserting or removing members shifts those slots and calls the wrong method. The DispId
-    ''' values must match the component's own, or late-bound calls reach the wrong member. The
-    ''' settings object is passed as a COM interface pointer, so it must implement AudioFile2LameEnc
-    ''' as the component expects.
+    ''' This interface is called through IDispatch, so each member is reached by its DispId, which
+    ''' must match the component's own; the component's members that are not declared here shift
+    ''' nothing. The settings object is passed as a COM interface pointer, so it must implement
+    ''' AudioFile2LameEnc as the component expects.
     ''' </summary>
     <DispId(32)> _
     Sub SetFormatMP3Ex(<[In](), MarshalAs(UnmanagedType.Interface)> ByVal LameFormat As AudioFile2LameEnc)

@@ -1,7 +1,7 @@
 ''' <summary>
 ''' Starts the servers that the tests share on free ports of 127.0.0.1: the NewsServer stand-in
 ''' (SQL Server and web endpoint) and a real FTP server (pyftpdlib), with their data and a copy of
-''' the sample profile in a temporary folder.
+''' the sample profile, set to their ports, in a temporary folder.
 ''' </summary>
 Public Class Servers
     Implements IDisposable
@@ -25,12 +25,14 @@ Public Class Servers
         Directory.CreateDirectory(Path.Combine(FtpFolder, "images"))
         Directory.CreateDirectory(Path.Combine(FtpFolder, "audio"))
         My.Computer.FileSystem.CopyDirectory(Path.Combine(RepoRoot, "stubs", "sample", "News"), NewsFolder)
+        Dim ini As String = Path.Combine(NewsFolder, "CMSPublish.ini")
+        File.WriteAllText(ini, File.ReadAllText(ini).Replace(":18080/", ":" & HttpPort & "/").Replace(":12121/", ":" & FtpPort & "/"))
         Dim newsServer As String = Directory.GetFiles(Path.Combine(RepoRoot, "stubs", "NewsServer", "bin"), "NewsServer.dll", SearchOption.AllDirectories).OrderBy(Function(f) File.GetLastWriteTime(f)).Last
         Start("dotnet", String.Format("""{0}"" ""{1}"" {2} {3} {4}", newsServer, DataFolder, SqlPort, HttpPort, HttpPassword), SqlPort, HttpPort)
         Start("/usr/bin/python3", String.Format("-m pyftpdlib -i 127.0.0.1 -p {0} -w -d ""{1}"" -u {2} -P {3}", FtpPort, FtpFolder, FtpUser, FtpPassword), FtpPort)
     End Sub
 
-    Private ReadOnly Property SqlServer() As String
+    Public ReadOnly Property SqlServer() As String
         Get
             Return "Data Source=127.0.0.1," & SqlPort & ";User ID=news;Password=news"
         End Get
