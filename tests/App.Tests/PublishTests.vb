@@ -55,6 +55,7 @@ Public Class PublishTests
         Dim flags As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
         Dim before As String() = _Servers.PublishedStories()
         Dim form As New frmMain
+        ' The window's handle, which Show would create, lets its handlers Invoke; Load is not run.
         Dim handle As IntPtr = form.Handle
         GetType(frmMain).GetField("_Connect", flags).SetValue(form, _Servers.SqlServer)
         GetType(frmMain).GetField("_Database", flags).SetValue(form, "News")
