@@ -62,9 +62,9 @@ Public Class frmMain
         _AudioIn = _AudioIn.Replace("""", "")
 
         Dim strMessage As String = ""
-        ___PSDebug.InitDebug(strMessage, DebugFound)
+        PSDebug.InitDebug(strMessage, DebugFound)
 
-        ___PSDebug.EnterMethod(psqProfileName)
+        PSDebug.EnterMethod(psqProfileName)
 
         ' IsNumeric also accepts values like "12.5". Later CInt(Val("12.5")) rounds this to 12, so
         ' the story read is not always the literal argument.
@@ -77,7 +77,7 @@ Public Class frmMain
         If (Not ProfileFound) Or (Not DBFound) Or (Not StoryFound) Then
 
             strMessage = "Closing application, missing Database (" & _Database & "), Profile (" & _PsqProfileName & ") or Story ID(" & _StoryId & ")"
-            ___PSDebug.ExitMethod(strMessage)
+            PSDebug.ExitMethod(strMessage)
             System.Windows.Forms.Application.Exit()
             Exit Sub
 
@@ -91,7 +91,7 @@ Public Class frmMain
         If (ThisKey Is Nothing) Then
 
             strMessage = "Closing application - File Locations not found"
-            ___PSDebug.ExitMethod(strMessage)
+            PSDebug.ExitMethod(strMessage)
             System.Windows.Forms.Application.Exit()
             Exit Sub
 
@@ -108,7 +108,7 @@ Public Class frmMain
         ' Read categories
 
         strMessage = "Reading categories"
-        ___PSDebug.Append(strMessage, DebugMode.Normal, DebugIndent.None)
+        PSDebug.Append(strMessage, DebugMode.Normal, DebugIndent.None)
 
         ' The category list and every later setting come from this one file under the profile's
         ' News folder.
@@ -121,7 +121,7 @@ Public Class frmMain
         On Error Resume Next
 
         strMessage = "Reading categories"
-        ___PSDebug.Append(strMessage, DebugMode.Normal, DebugIndent.None)
+        PSDebug.Append(strMessage, DebugMode.Normal, DebugIndent.None)
         cmbItems.Add(New ComboItem("<Select Category>", -1))
         For i As Integer = 0 To strSectionNames.GetUpperBound(0)
             ' Each entry is split at its first "=", so "Sport=12" gives name "Sport" and value
@@ -135,7 +135,7 @@ Public Class frmMain
         On Error GoTo 0
         ' Starting on the placeholder forces an explicit choice before Send is accepted.
         cboCategory.SelectedIndex = 0
-        ___PSDebug.ExitMethod()
+        PSDebug.ExitMethod()
 
     End Sub
 
@@ -147,14 +147,14 @@ Public Class frmMain
 
     Private Sub cmdSend_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdSend.Click
 
-        ___PSDebug.EnterMethod()
+        PSDebug.EnterMethod()
 
         ' Only the placeholder added in Load carries -1. Real categories carry the text after "="
         ' from the INI entry.
         If cboCategory.SelectedValue = -1 Then
             MsgBox("Please select a category.", MsgBoxStyle.Exclamation)
             cboCategory.Focus()
-            ___PSDebug.ExitMethod()
+            PSDebug.ExitMethod()
             Exit Sub
         End If
 
@@ -205,7 +205,7 @@ Public Class frmMain
                 Case Else : SetMessage("Audio format " & strFormat & " is not supported.")
             End Select
 
-            ___PSDebug.Append("Reading news story", DebugMode.Normal, DebugIndent.None)
+            PSDebug.Append("Reading news story", DebugMode.Normal, DebugIndent.None)
 
             ' Audio is attached and sending is queued only when the story reads back Ok. Otherwise
             ' nothing is sent.
@@ -230,7 +230,7 @@ Public Class frmMain
 
         End With
 
-        ___PSDebug.ExitMethod()
+        PSDebug.ExitMethod()
 
     End Sub
 

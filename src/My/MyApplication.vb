@@ -7,7 +7,7 @@ Namespace My
         ''' logged at Normal level.
         ''' </summary>
         Private Sub MyApplication_UnhandledException(ByVal sender As Object, ByVal e As Microsoft.VisualBasic.ApplicationServices.UnhandledExceptionEventArgs) Handles Me.UnhandledException
-            ___PSDebug.Append("Unhandled Exception: " & Environment.NewLine & e.Exception.Message & Environment.NewLine & e.Exception.StackTrace)
+            PSDebug.Append("Unhandled Exception: " & Environment.NewLine & e.Exception.Message & Environment.NewLine & e.Exception.StackTrace)
         End Sub
 
     End Class

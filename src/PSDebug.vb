@@ -7,7 +7,7 @@ Imports Microsoft.Win32
 ''' Shared logger state for the whole process. Append writes nothing until InitDebug has turned
 ''' debugging on.
 ''' </summary>
-Public Class ___PSDebug
+Public Class PSDebug
 
     Private Const INDENT_SIZE As Integer = 4 'The number of spaces to indent a new level--set this to 3 or 4.
     Private Shared mCustomFilePart As String 'The custom part for the debug file's filename in <logpath>\<appname>.<CustomFilePart>.<date>.log 
