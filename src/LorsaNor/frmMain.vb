@@ -32,7 +32,7 @@ Public Class frmMain
         Dim ImageFound As Boolean = False
         Dim VideoFound As Boolean = False
         Dim DebugFound As Boolean = False
-        Dim psqProfileName As String = ""
+        Dim strCommandLine As String = ""
         txtInfo.Text &= vbCrLf
 
         ' Switches match case-insensitively on their prefix, and the value is everything after the
@@ -50,9 +50,8 @@ Public Class frmMain
             ElseIf arg.ToUpper = "/DEBUG" Then
                 DebugFound = True
             End If
-            ' Despite its name, this collects the whole command line, space-separated, for the
-            ' debug entry log.
-            psqProfileName &= arg & " "
+            ' This collects the whole command line, space-separated, for the debug entry log.
+            strCommandLine &= arg & " "
         Next
 
         ' This removes quotes anywhere in the value, not only at the ends.
@@ -64,7 +63,7 @@ Public Class frmMain
         Dim strMessage As String = ""
         PSDebug.InitDebug(strMessage, DebugFound)
 
-        PSDebug.EnterMethod(psqProfileName)
+        PSDebug.EnterMethod(strCommandLine)
 
         ' IsNumeric also accepts values like "12.5". Later CInt(Val("12.5")) rounds this to 12, so
         ' the story read is not always the literal argument.
@@ -362,7 +361,7 @@ Public Class frmMain
                                                   End Sub))
     End Sub
 
-    Private Sub m_clsManx_UIMessage(ByVal sender As Object, ByVal e As GardaLinNewsEndpoint.MessageEventArgs) Handles _Endpoint.UIMessage
+    Private Sub _Endpoint_UIMessage(ByVal sender As Object, ByVal e As GardaLinNewsEndpoint.MessageEventArgs) Handles _Endpoint.UIMessage
         SetMessage(e._Message)
     End Sub
 
