@@ -40,7 +40,7 @@ Public Class PSDebug
                     'Windows 7 and 10 support values of DebugMode(0, 1, 2, 3. Add more modes as necessary)
                     _DebugMode = CType(Val(key.GetValue("DebugMode", 0)), DebugMode)
                     ' Any positive mode turns logging on.
-                    _DebugEnabled = (_DebugMode > 0)
+                    _DebugEnabled = (_DebugMode > DebugMode.Off)
                 End If
 
             End If

@@ -110,7 +110,7 @@ Public Class GardaLinNewsEndpoint
     Private _TempFiles As List(Of String)
 
     Private _AudioBitRate As UInt16 = 16
-    Private _AudioFrequency As UInt16 = 44100
+    Private _AudioFrequency As UInt16 = PSqAUDIOFILE2Lib.FrequencyConstants.FQ_44_KHZ
     Private _AudioFormat As PSqAUDIOFILE2Lib.FormatTypeConstants = PSqAUDIOFILE2Lib.FormatTypeConstants.MP3
 
 #End Region
@@ -681,7 +681,7 @@ Public Class GardaLinNewsEndpoint
             nBytesRead = 0
             Dim xPercent As Double
             PSDebug.Append("Converting file")
-            drawL = afr.ReadFile(CType(afr.Frequency, PSqAUDIOFILE2Lib.FrequencyConstants))
+            drawL = afr.ReadFile(afr.Frequency)
             Do While drawL.Length > 0
                 afw.WriteFile(drawL)
 
@@ -691,7 +691,7 @@ Public Class GardaLinNewsEndpoint
                 xPercent = (nBytesRead / nFilesize) * 100
                 RaiseEvent AudioEncodingProgress(Me, New ProgressChangedEventArgs(xPercent, Nothing))
 
-                drawL = afr.ReadFile(CType(afr.Frequency, PSqAUDIOFILE2Lib.FrequencyConstants))
+                drawL = afr.ReadFile(afr.Frequency)
             Loop
             afr.CloseFile()
             afw.CloseFile()

@@ -145,7 +145,7 @@ Public Class INIFile
 	Public Function ReadInteger(ByRef Section As String, ByRef Key As String, ByRef [Default] As Integer) As Integer
 		'Liefert den gefunden Wert. Dieser kann auch <Default> sein
 		
-		ReadInteger = CInt(GetPrivateProfileInt(Section, Key, [Default], mstrFilename))
+		ReadInteger = GetPrivateProfileInt(Section, Key, [Default], mstrFilename)
 		
 	End Function
 	
@@ -213,12 +213,10 @@ Public Class INIFile
 	End Function
 	
 	Private Sub Flush()
-		Dim IntTemp As Integer
-		
 		'At least on Win95-based OSes, the GetPrivateProfileINT-function
 		'keeps the INI-File open, so it can't be modified by other apps.
 		'In oder to suppress this you have to call this function with 0's.
-		IntTemp = FlushPrivateProfileString(0, 0, 0, mstrFilename)
+		Call FlushPrivateProfileString(0, 0, 0, mstrFilename)
 	End Sub
 	
 #End Region

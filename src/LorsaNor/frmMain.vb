@@ -28,9 +28,6 @@ Public Class frmMain
         Dim ProfileFound As Boolean = False
         Dim StoryFound As Boolean = False
         Dim DBFound As Boolean = False
-        Dim AudioFound As Boolean = False
-        Dim ImageFound As Boolean = False
-        Dim VideoFound As Boolean = False
         Dim DebugFound As Boolean = False
         Dim strCommandLine As String = ""
         txtInfo.Text &= vbCrLf
